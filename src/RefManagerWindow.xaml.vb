@@ -1592,7 +1592,7 @@ Public Class RefWindow
                 tempDatas = Me.AllList
             End If
 
-            For Each data In tempDatas
+            For Each data As ObjectDatas In tempDatas
                 Dim foundFlag = findAndReplacePath(OldPath, NewPath, data.SavedPath)
                 If (foundFlag) Then
                     changesNum = changesNum + 1
