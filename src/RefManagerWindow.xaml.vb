@@ -1942,6 +1942,12 @@ Public Class RefWindow
         Me.selectedTreeViewItem = TryCast(VisualUpwardSearch(Of TreeViewItem)(TryCast(e.OriginalSource, DependencyObject)), TreeViewItem)
         If Me.selectedTreeViewItem IsNot Nothing Then
             Me.selectedTreeViewItem.Focus()
+            ' The menu that fits the node: no drawing added yet, the top node, a drawing of the
+            ' drawing view, any other node with children, any other leaf.
+            Dim node As PropertyNodeItem = DirectCast(Me.selectedTreeViewItem.Header, PropertyNodeItem)
+            Dim menuKey As String = If(AddedFiles.Count = 0, "NoDWGMenu", If(node.Parent.ID = 0, "RootMenu",
+                If(ViewFlag AndAlso node.Parent.ID = 1, "DrawingMenu", If(node.Children.Count <> 0, "HasChildrenMenu", "DefaultMenu"))))
+            Me.selectedTreeViewItem.ContextMenu = DirectCast(Resources(menuKey), ContextMenu)
             e.Handled = True
         End If
     End Sub
