@@ -1708,7 +1708,7 @@ Public Class RefWindow
                                     End If
                                 Next
                             ElseIf (itemType = LoadRes(273, "Xrefs")) Then
-                                item.IsLoaded = AddedFiles.Contains(item.FoundPath.ToUpper)
+                                item.IsLoaded = AddedFiles.Contains(getFullPath(item.FoundPath, item.FileName).ToUpper)
                                 Dim blockTable = DirectCast(tran.GetObject(Newdb.BlockTableId, OpenMode.ForWrite), BlockTable)
                                 For Each btrID As ObjectId In blockTable
 
