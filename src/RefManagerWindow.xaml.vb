@@ -285,14 +285,14 @@ Public Class RefWindow
                 ' The DisplayName of drawing nodes is changed in treeViewItems itself, so other
                 ' lookups by DisplayName see the current form.
                 For Each item In treeViewItems
-                    If item.Parent.ID = 1 Then
+                    If item.Parent.ID = 1 AndAlso item.FullPathStr <> Nothing Then
 
                         item.DisplayName = item.FullPathStr
                     End If
                 Next
             Else
                 For Each item In treeViewItems
-                    If item.Parent.ID = 1 Then
+                    If item.Parent.ID = 1 AndAlso item.FullPathStr <> Nothing Then
 
                         item.DisplayName = Path.GetFileName(item.FullPathStr)
                     End If
@@ -553,7 +553,8 @@ Public Class RefWindow
                 Dim sw As New StreamWriter(fullPath, append, System.Text.Encoding.Default)
                 sw.WriteLine(String.Join(",", {LoadRes(295, "Host Drawing"), LoadRes(289, "Type"), LoadRes(290, "Status"), LoadRes(291, "File Name"), LoadRes(292, "Reference Name"), LoadRes(293, "Saved Path"), LoadRes(294, "Found Path"), LoadRes(296, "Host Version")}))
                 For Each data As ObjectDatas In AllList
-                    sw.WriteLine(String.Join(",", {data.HostDrawing, data.Type, data.status, data.FileName, data.ReferenceName, data.SavedPath, data.FoundPath, data.HostVersion}))
+                    ' A field holding a comma or a quote is quoted, with its quotes doubled.
+                    sw.WriteLine(String.Join(",", {data.HostDrawing, data.Type, data.status, data.FileName, data.ReferenceName, data.SavedPath, data.FoundPath, data.HostVersion}.Select(Function(field) If(field Like "*[,""]*", """" + field.Replace("""", """""") + """", field))))
                 Next
                 sw.Flush()
                 sw.Close()
@@ -932,6 +933,8 @@ Public Class RefWindow
             Catch ex As ZwSoft.ZwCAD.Runtime.Exception
                 MsgBox(DrawingName + LoadRes(274, " is failed to open!") + vbCrLf + LoadRes(275, " It might be using."), MsgBoxStyle.OkOnly, LoadRes(306, "Reference Manager"))
                 Exit Sub
+            Finally
+                NewDB.Dispose()
             End Try
         End If
 
@@ -1267,7 +1270,9 @@ Public Class RefWindow
                     Try
                         ' With no active file, the image is searched by bare name. A hit gives
                         ' Found in different location, but FoundPath stays empty.
-                        hostApp2.FindFile(FileName, New Database, FindFileHint.EmbeddedImageFile)
+                        Using findDB As New Database
+                            hostApp2.FindFile(FileName, findDB, FindFileHint.EmbeddedImageFile)
+                        End Using
                         status = LoadRes(278, "Found in different location")
                     Catch ex As ZwSoft.ZwCAD.Runtime.Exception
                         status = LoadRes(276, "Not Found")
@@ -1601,6 +1606,7 @@ Public Class RefWindow
                     data.CFlag = True
                 End If
             Next
+            NewDB.Dispose()
             MsgBox(CStr(changesNum) + " " + LoadRes(363, "paths have been replaced"), MsgBoxStyle.OkOnly, LoadRes(306, "Reference Manager"))
 
         End If
@@ -1778,6 +1784,8 @@ Public Class RefWindow
                 MsgBox(dwg + LoadRes(282, " is failed to save!"), MsgBoxStyle.OkOnly, LoadRes(306, "Reference Manager"))
                 Me.Cursor = Cursors.Wait
 
+            Finally
+                Newdb.Dispose()
             End Try
         Next
 
@@ -1831,6 +1839,7 @@ Public Class RefWindow
                 tempstatus = LoadRes(276, "Not Found")
             End Try
         End If
+        tempDB.Dispose()
         Return tempstatus
     End Function
 
@@ -1898,8 +1907,8 @@ Public Class RefWindow
             Dim treeViewItem As TreeViewItem = TryCast(tvProperties.ItemContainerGenerator.ContainerFromItem(item), TreeViewItem)
             If treeViewItem IsNot Nothing Then
                 ExpandAll(treeViewItem, True)
+                treeViewItem.IsExpanded = True
             End If
-            treeViewItem.IsExpanded = True
         Next
     End Sub
 
@@ -1930,8 +1939,8 @@ Public Class RefWindow
             Dim treeViewItem As TreeViewItem = TryCast(tvProperties.ItemContainerGenerator.ContainerFromItem(item), TreeViewItem)
             If treeViewItem IsNot Nothing Then
                 ExpandAll(treeViewItem, False)
+                treeViewItem.IsExpanded = False
             End If
-            treeViewItem.IsExpanded = False
         Next
     End Sub
 
@@ -1984,13 +1993,14 @@ Public Class RefWindow
     End Sub
 
     Private Sub RemoveDrawing_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)
-        ' The key is the node's DisplayName. With ShowFlag on it is the full path; with ShowFlag
-        ' off it is only the file name. RemoveItemsFromAllList compares it with HostDrawing.
+        ' The tree key is the node's DisplayName: with ShowFlag on the full path, with ShowFlag off
+        ' only the file name. Rows and AddedFiles hold full paths, so they are matched by FullPath.
         Dim FileName As String = tvProperties.SelectedItem.displayname
-        RemoveItemsFromAllList(FileName)
+        Dim FullPath As String = tvProperties.SelectedItem.FullPathStr
+        RemoveItemsFromAllList(FullPath)
         Dim removeList As New List(Of PropertyNodeItem)
         For Each item In treeViewItems
-            If item.DisplayName = FileName Then
+            If item.DisplayName = FileName AndAlso item.FullPathStr = FullPath Then
                 removeList.Add(item)
                 RemoveTreeNodeList(item, removeList)
             ElseIf item.DisplayName = Path.GetFileNameWithoutExtension(FileName) Then
@@ -2010,9 +2020,7 @@ Public Class RefWindow
             treeViewItems.Remove(item)
         Next
         For Each savedFile In AddedFiles
-            ' An entry is removed when it matches either the full path or the bare file name, so
-            ' both DisplayName forms work.
-            If savedFile.ToUpper = Path.GetFileName(FileName).ToUpper Or savedFile.ToUpper = FileName.ToUpper Then
+            If savedFile = FullPath.ToUpper Then
                 AddedFiles.Remove(savedFile)
                 ' Exit For is needed as well as useful: removing from AddedFiles inside its own
                 ' For Each would break the enumeration.

@@ -209,6 +209,7 @@ Namespace ZwSoft.ZwCAD.DatabaseServices
     End Class
 
     Public Class Database
+        Implements IDisposable
         Private ReadOnly namedObjects As New DBDictionary()
         Private ReadOnly images As New DBDictionary()
         Private ReadOnly layouts As New DBDictionary()
@@ -223,6 +224,10 @@ Namespace ZwSoft.ZwCAD.DatabaseServices
         End Sub
 
         Public Sub New(ByVal buildDefaultDrawing As Boolean, ByVal noDocument As Boolean)
+        End Sub
+
+        ' The stand-in holds no native memory or file handle, so there is nothing to release.
+        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
 
         Public ReadOnly Property NamedObjectsDictionaryId As ObjectId
