@@ -498,13 +498,13 @@ Public Class RefWindow
         Dim res As String = pDialog.ShowDialog().ToString()
         If res = "OK" Then
             Cursor = Cursors.Wait
-            Dim NestedFlayg As Boolean = False
+            Dim NestedFlag As Boolean = False
             Dim Prompt As String = LoadRes(267, "Would you like to add all xrefs automatically regardless of nesting level?")
             Dim buttons As MessageBoxButtons = MessageBoxButtons.YesNo
             ' The WinForms MessageBoxButtons value is cast to the WPF MessageBoxButton. This works
             ' because YesNo and OKCancel have the same numeric values in both enums.
             If MessageBox.Show(Prompt, LoadRes(306, "Reference Manager"), CType(buttons, MessageBoxButton)) = MessageBoxResult.Yes Then
-                NestedFlayg = True
+                NestedFlag = True
             End If
             MetroStyleBusyIndicator.ThreadWork.ShowLoading()
 
@@ -515,7 +515,7 @@ Public Class RefWindow
 
                     Dim SubXrefList As New ObservableCollection(Of ObjectDatas)
                     Me.ProcessRefManager(File, SubXrefList)
-                    If NestedFlayg Then
+                    If NestedFlag Then
                         nestedSub(SubXrefList, File)
                     End If
                 End If
@@ -1413,17 +1413,17 @@ Public Class RefWindow
                                 ' Same cast as in AddDrawing_Click: OKCancel has the same numeric
                                 ' value in both enums.
                                 If MessageBox.Show(Prompt, LoadRes(306, "Reference Manager"), CType(buttons, MessageBoxButton)) = MessageBoxResult.OK Then
-                                    Dim NestedFlayg As Boolean = False
+                                    Dim NestedFlag As Boolean = False
                                     Dim Prompt2 As String = LoadRes(267, "Would you like to add all xrefs automatically regardless of nesting level?")
                                     Dim buttons2 As MessageBoxButtons = MessageBoxButtons.YesNo
                                     If MessageBox.Show(Prompt2, LoadRes(306, "Reference Manager"), CType(buttons2, MessageBoxButton)) = MessageBoxResult.Yes Then
-                                        NestedFlayg = True
+                                        NestedFlag = True
                                     End If
 
                                     Dim ToAddFile As String = getFullPath(tempData.FoundPath, tempData.FileName)
                                     Dim SubXrefList As New ObservableCollection(Of ObjectDatas)
                                     Me.ProcessRefManager(ToAddFile, SubXrefList)
-                                    If NestedFlayg Then
+                                    If NestedFlag Then
                                         nestedSub(SubXrefList, ToAddFile)
                                     End If
                                     tempData.IsLoaded = True
@@ -1934,7 +1934,7 @@ Public Class RefWindow
         Next
     End Sub
 
-    Private Sub CollaseAll_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)
+    Private Sub CollapseAll_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)
         For Each item In tvProperties.Items
             Dim treeViewItem As TreeViewItem = TryCast(tvProperties.ItemContainerGenerator.ContainerFromItem(item), TreeViewItem)
             If treeViewItem IsNot Nothing Then
