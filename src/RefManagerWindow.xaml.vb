@@ -16,7 +16,6 @@ Imports dotNetRefManager.Utils
 Imports dotNetRefManager.Utils.FromZRX
 Imports System.Text
 Imports dotNetRefManager.XmlObjectData
-Imports MessageBoxButtons = System.Windows.Forms.MessageBoxButtons
 Imports DialogResult = System.Windows.Forms.DialogResult
 Imports System.IO
 Imports System.Runtime.InteropServices
@@ -495,15 +494,11 @@ Public Class RefWindow
 #Region "MenuItem Click Handler"
     Private Sub AddDrawing_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles AddDrawing.Click
         Dim pDialog As New ZwSoft.ZwCAD.Windows.OpenFileDialog(LoadRes(306, "Reference Manager"), Nothing, "dwg", "", ZwSoft.ZwCAD.Windows.OpenFileDialog.OpenFileDialogFlags.AllowMultiple)
-        Dim res As String = pDialog.ShowDialog().ToString()
-        If res = "OK" Then
+        If pDialog.ShowDialog() = Forms.DialogResult.OK Then
             Cursor = Cursors.Wait
             Dim NestedFlag As Boolean = False
             Dim Prompt As String = LoadRes(267, "Would you like to add all xrefs automatically regardless of nesting level?")
-            Dim buttons As MessageBoxButtons = MessageBoxButtons.YesNo
-            ' The WinForms MessageBoxButtons value is cast to the WPF MessageBoxButton. This works
-            ' because YesNo and OKCancel have the same numeric values in both enums.
-            If MessageBox.Show(Prompt, LoadRes(306, "Reference Manager"), CType(buttons, MessageBoxButton)) = MessageBoxResult.Yes Then
+            If MessageBox.Show(Prompt, LoadRes(306, "Reference Manager"), MessageBoxButton.YesNo) = MessageBoxResult.Yes Then
                 NestedFlag = True
             End If
             MetroStyleBusyIndicator.ThreadWork.ShowLoading()
@@ -543,7 +538,7 @@ Public Class RefWindow
         dialog.FilterIndex = 1
         dialog.RestoreDirectory = True
         dialog.Title = LoadRes(401, "Export Report")
-        If dialog.ShowDialog.ToString = "OK" Then
+        If dialog.ShowDialog() = Forms.DialogResult.OK Then
             Dim fullPath As String = dialog.FileName
             ' Filter 1 is CSV; any other choice writes XML.
             If dialog.FilterIndex = 1 Then
@@ -1082,12 +1077,11 @@ Public Class RefWindow
             status = LoadRes(276, "Not Found")
         End If
 
-        Dim tempName As String = textStyleR.Name
         Dim tempData As New ObjectDatas
         tempData.Type = LoadRes(271, "Fonts")
         tempData.status = status
         tempData.FileName = fileName
-        tempData.ReferenceName = tempName
+        tempData.ReferenceName = textStyleR.Name
         tempData.SavedPath = savedPath
         tempData.FoundPath = FoundPath
         tempData.HostDrawing = HostDrawing
@@ -1356,14 +1350,14 @@ Public Class RefWindow
                     If (parentItem.ID = 1) Then
 
                         For Each data As ObjectDatas In AllList
-                            If data.Type = e.NewValue.Displayname Then
+                            If data.Type = d Then
                                 tempList.Add(data)
                             End If
                         Next
                         Me.BlankListView.ItemsSource = SortList(tempList)
                     Else
                         For Each data As ObjectDatas In AllList
-                            If data.FileName = e.NewValue.Displayname Then
+                            If data.FileName = d Then
                                 tempList.Add(data)
                             End If
                         Next
@@ -1409,14 +1403,10 @@ Public Class RefWindow
                             End If
                             If Not tempData.IsLoaded Then
                                 Dim Prompt As String = LoadRes(280, "The xref you selected has not yet been added to the tree view.") + vbCrLf + LoadRes(281, "Would you like to add this xref now?")
-                                Dim buttons As MessageBoxButtons = MessageBoxButtons.OKCancel
-                                ' Same cast as in AddDrawing_Click: OKCancel has the same numeric
-                                ' value in both enums.
-                                If MessageBox.Show(Prompt, LoadRes(306, "Reference Manager"), CType(buttons, MessageBoxButton)) = MessageBoxResult.OK Then
+                                If MessageBox.Show(Prompt, LoadRes(306, "Reference Manager"), MessageBoxButton.OKCancel) = MessageBoxResult.OK Then
                                     Dim NestedFlag As Boolean = False
                                     Dim Prompt2 As String = LoadRes(267, "Would you like to add all xrefs automatically regardless of nesting level?")
-                                    Dim buttons2 As MessageBoxButtons = MessageBoxButtons.YesNo
-                                    If MessageBox.Show(Prompt2, LoadRes(306, "Reference Manager"), CType(buttons2, MessageBoxButton)) = MessageBoxResult.Yes Then
+                                    If MessageBox.Show(Prompt2, LoadRes(306, "Reference Manager"), MessageBoxButton.YesNo) = MessageBoxResult.Yes Then
                                         NestedFlag = True
                                     End If
 
@@ -1652,7 +1642,6 @@ Public Class RefWindow
         Dim saveSuccess As Integer = 0
         Dim updateSuccess As Integer = 0
         For Each dwg As String In strList
-            Dim thisdwg = dwg
             Dim Newdb = New Database(False, True)
             Try
                 ' orno is the update count before this drawing, used to decide whether this
@@ -1661,7 +1650,7 @@ Public Class RefWindow
                 Newdb.ReadDwgFile(dwg, FileShare.ReadWrite, True, "")
                 Using tran As Transaction = Newdb.TransactionManager.StartTransaction()
                     For Each item In tempFlagList
-                        If (item.HostDrawing = thisdwg) Then
+                        If (item.HostDrawing = dwg) Then
                             ' Rows still Not Found keep their found folder and status.
                             If (item.status <> LoadRes(276, "Not Found")) Then
                                 item.FoundPath = item.SavedPath
