@@ -811,10 +811,10 @@ Public Class RefWindow
                         Next
                         ' **************** End of Getting PlotConfig Style information *************
 
-                        Dim TempDict1 As TextStyleTable = DirectCast(trans.GetObject(NewDB.TextStyleTableId, OpenMode.ForRead), TextStyleTable)
+                        Dim TextStyles As TextStyleTable = DirectCast(trans.GetObject(NewDB.TextStyleTableId, OpenMode.ForRead), TextStyleTable)
                         ' The Fonts node is added whenever the table is read, even if no style
                         ' uses a font file.
-                        If Not TempDict1 Is Nothing Then
+                        If Not TextStyles Is Nothing Then
                             Dim pSubNode As New PropertyNodeItem()
                             pSubNode.DisplayName = LoadRes(271, "Fonts")
                             pSubNode.ID = n
@@ -835,7 +835,7 @@ Public Class RefWindow
 
                             Dim ftFirst As Boolean = True
 
-                            For Each tStyleId As ObjectId In TempDict1
+                            For Each tStyleId As ObjectId In TextStyles
                                 Dim tsR As TextStyleTableRecord = DirectCast(trans.GetObject(tStyleId, OpenMode.ForRead), TextStyleTableRecord)
                                 ' A shape style gives one Shapes row. Any other style gives a font
                                 ' row, plus a second row flagged IsBigFont when a big font is set.
@@ -1260,12 +1260,12 @@ Public Class RefWindow
                         status = LoadRes(279, "Error")
                     End If
                 Else
-                    Dim hostApp2 As HostApplicationServices = HostApplicationServices.Current
+                    Dim hostApp As HostApplicationServices = HostApplicationServices.Current
                     Try
                         ' With no active file, the image is searched by bare name. A hit gives
                         ' Found in different location, but FoundPath stays empty.
                         Using findDB As New Database
-                            hostApp2.FindFile(FileName, findDB, FindFileHint.EmbeddedImageFile)
+                            hostApp.FindFile(FileName, findDB, FindFileHint.EmbeddedImageFile)
                         End Using
                         status = LoadRes(278, "Found in different location")
                     Catch ex As ZwSoft.ZwCAD.Runtime.Exception
@@ -1295,9 +1295,9 @@ Public Class RefWindow
     ''' <summary>
     ''' Only the five listed formats get a named label. Every other value gets the fallback text.
     ''' </summary>
-    Public Function TranVersion(ByVal flag As DwgVersion)
+    Public Function TranVersion(ByVal version As DwgVersion)
         Dim tempVersion As String
-        Select Case flag
+        Select Case version
             Case DwgVersion.AC1027 ' AutoCAD 2013 & 2014 DWG format (AC1027)
                 tempVersion = "AutoCAD 2013"
             Case DwgVersion.AC1024
@@ -1644,9 +1644,9 @@ Public Class RefWindow
         For Each dwg As String In strList
             Dim Newdb = New Database(False, True)
             Try
-                ' orno is the update count before this drawing, used to decide whether this
-                ' drawing changed anything.
-                Dim orno = updateSuccess
+                ' updatesBefore is the update count before this drawing, used to decide whether
+                ' this drawing changed anything.
+                Dim updatesBefore = updateSuccess
                 Newdb.ReadDwgFile(dwg, FileShare.ReadWrite, True, "")
                 Using tran As Transaction = Newdb.TransactionManager.StartTransaction()
                     For Each item In tempFlagList
@@ -1765,7 +1765,7 @@ Public Class RefWindow
                 End Using
 
                 Newdb.SaveAs(dwg, Newdb.OriginalFileVersion)
-                If (updateSuccess > orno) Then
+                If (updateSuccess > updatesBefore) Then
                     saveSuccess = saveSuccess + 1
                 End If
             Catch ex As ZwSoft.ZwCAD.Runtime.Exception
@@ -1788,10 +1788,10 @@ Public Class RefWindow
     ''' Exact match with case significant, so the same path in a different case counts as a
     ''' different host.
     ''' </summary>
-    Private Function inList(ByVal sList As String, ByVal strList As List(Of String)) As Boolean
+    Private Function inList(ByVal value As String, ByVal strList As List(Of String)) As Boolean
         Dim returnBol As Boolean = False
         For Each item In strList
-            If (sList = item) Then
+            If (value = item) Then
                 returnBol = True
                 Exit For
             End If
@@ -1807,7 +1807,7 @@ Public Class RefWindow
 
     Private Function getStatus(ByVal Sitem As ObjectDatas) As String
         Dim tempDB = New Database()
-        Dim hostApp1 As HostApplicationServices = HostApplicationServices.Current
+        Dim hostApp As HostApplicationServices = HostApplicationServices.Current
         Dim tempstatus As String = ""
         ' <> Nothing on a String is also False for an empty string, so an empty FoundPath goes
         ' straight to the file search.
@@ -1819,7 +1819,7 @@ Public Class RefWindow
 
                 ' FindFile throws a ZwCAD runtime exception when nothing is found; the Catch turns
                 ' that into Not Found.
-                If (tempFullPath.ToUpper = hostApp1.FindFile(tempFullPath, tempDB, FindFileHint.Default).ToUpper) Then
+                If (tempFullPath.ToUpper = hostApp.FindFile(tempFullPath, tempDB, FindFileHint.Default).ToUpper) Then
                     tempstatus = LoadRes(278, "Found in different location")
                 Else
                     tempstatus = LoadRes(276, "Not Found")
