@@ -675,10 +675,10 @@ Public Class RefWindow
                     If Not File.Exists(ReferenceFullPath) Then
                         ReferenceFullPath = getFullPath(item.FoundPath, item.FileName)
                     End If
-                    Dim SubXrefList1 As New ObservableCollection(Of ObjectDatas)
-                    ProcessRefManager(ReferenceFullPath, SubXrefList1)
-                    If (SubXrefList1.Count <> 0) Then
-                        nestedSub(SubXrefList1, ReferenceFullPath)
+                    Dim NestedXrefList As New ObservableCollection(Of ObjectDatas)
+                    ProcessRefManager(ReferenceFullPath, NestedXrefList)
+                    If (NestedXrefList.Count <> 0) Then
+                        nestedSub(NestedXrefList, ReferenceFullPath)
                     End If
                 End If
             Next
@@ -868,14 +868,14 @@ Public Class RefWindow
                         ' *************** Start of getting XREF Information *****************
                         ' Here is a graph traverse, will read in the XREF nodes, and output the REFRENCE
                         Dim XrefGraph As XrefGraph = NewDB.GetHostDwgXrefGraph(True)
-                        Dim pSubNode1 As New PropertyNodeItem()
+                        Dim XrefsNode As New PropertyNodeItem()
                         ' Node 0 of the graph is the host, so more than one node means at least
                         ' one xref exists.
                         If XrefGraph.NumNodes > 1 Then
-                            pSubNode1.DisplayName = LoadRes(273, "Xrefs")
-                            pSubNode1.ID = n
-                            pSubNode1.Parent = newItem
-                            newItems.Add(pSubNode1)
+                            XrefsNode.DisplayName = LoadRes(273, "Xrefs")
+                            XrefsNode.ID = n
+                            XrefsNode.Parent = newItem
+                            newItems.Add(XrefsNode)
                             n = n + 1
 
                             Dim treeItems As List(Of PropertyNodeItem) = connectTreeItems(DrawingName)
@@ -898,9 +898,9 @@ Public Class RefWindow
                                 Dim pBTR As BlockTableRecord = DirectCast(trans.GetObject(node.BlockTableRecordId, OpenMode.ForRead), BlockTableRecord)
                                 Dim FullFileName As String = pBTR.PathName
                                 Dim RefName As String = pBTR.Name
-                                ' pSubNode1 is only filled in when NumNodes > 1, which is also the
+                                ' XrefsNode is only filled in when NumNodes > 1, which is also the
                                 ' only case in which this loop can reach an xref.
-                                getXref(FullFileName, NewDB, HostVersion, HostName, subSubXrefList, pSubNode1, RefName, newItems, newDatas)  'Display the XRef information
+                                getXref(FullFileName, NewDB, HostVersion, HostName, subSubXrefList, XrefsNode, RefName, newItems, newDatas)  'Display the XRef information
                             End If
                         Next
 
